@@ -1,0 +1,313 @@
+Option Strict Off
+Option Explicit On
+Imports VB = Microsoft.VisualBasic
+Partial Public Class ShapeFiles
+    Private mvarVerticeData() As Byte 'local copy
+    Private mvarParts As Parts 'local copy
+    Private mvarShapeType As eShapeType 'local copy
+    Private mvarRecordShapeType As eShapeType 'local copy
+    Private mvarTestForHole As Boolean 'local copy
+    Private mvarRetainData As Boolean 'local copy
+    Private mvarInternationalData As Boolean 'local copy
+    Private mvarReadmode As eReadMode 'local copy
+    Private mvardbfDelimiter As String 'local copy
+    Private mvarNoOfParts As Integer
+    Private mvarNoOfPoints As Integer
+
+    Private mvarNoMatch As Boolean
+
+    Private mvarFindXY As Boolean
+
+    Private Sub mvarVertices_VerticeAdded(ByVal PartNo As Short, ByVal PartType As Short, ByVal VerticeNo As Short, ByVal InsertBefore As Object)
+        If PartNo > mvarParts.Count Then
+            mvarParts.Add(VerticeNo)
+        End If
+
+        If mvarParts.Item(PartNo).Ends > 0 Then
+            If mvarParts.Item(PartNo).Ends < VerticeNo Then
+                mvarParts.Item(PartNo).Ends = VerticeNo
+            End If
+        Else
+            mvarParts.Item(PartNo).Ends = VerticeNo
+        End If
+        mvarParts.Item(PartNo).PartType = PartType
+
+        If Not IsDBNull(InsertBefore) Then
+            mvarParts.Item(PartNo).Ends = mvarParts.Item(PartNo).Ends + 1
+            Dim intLoop2 As Short
+            For intLoop2 = PartNo + 1 To mvarParts.Count
+                mvarParts.Item(intLoop2).Begins = mvarParts.Item(intLoop2).Begins + 1
+                mvarParts.Item(intLoop2).Ends = mvarParts.Item(intLoop2).Ends + 1
+            Next
+        End If
+    End Sub
+
+    Private Sub mvarVertices_VerticeRead(ByVal VerticeNumber As Integer, ByRef OutVertice As ArcViewShapeFileDLL.Vertice)
+        Dim intStartByte As Integer
+        Dim intLoop As Short
+        Dim dblMeasure As Double
+        Dim mvarPartNo As Object
+        Dim mvarPartType As ePartType
+        Dim intCounter As Short
+        Dim dblX_Cord As Double
+        Dim dblY_Cord As Double
+        Dim dblZ_Cord As Double
+
+
+        dblX_Cord = 0
+        dblY_Cord = 0
+        dblZ_Cord = 0
+
+        mvarPartNo = System.DBNull.Value
+        dblMeasure = 0
+        intCounter = 0
+
+        mvarPartType = ePartType.shpTriangleStrip
+
+        intLoop = 0
+
+        intCounter = 1
+
+        Select Case mvarRecordShapeType
+            Case eShapeType.shpPoint, eShapeType.shpPointM, eShapeType.shpPointZ
+
+                intStartByte = 4
+
+                dblX_Cord = BitConverter.ToDouble(mvarVerticeData, intStartByte)
+                dblY_Cord = BitConverter.ToDouble(mvarVerticeData, intStartByte + 8)
+
+                If mvarShapeType = eShapeType.shpPointZ Then
+                    dblZ_Cord = BitConverter.ToDouble(mvarVerticeData, 20)
+
+                    mvarPartNo = BitConverter.ToDouble(mvarVerticeData, 28)
+                    If mvarPartNo <= -1.0E+38 Then
+                        mvarPartNo = System.DBNull.Value
+                    End If
+                End If
+
+                If mvarShapeType = eShapeType.shpPointM Then
+                    dblMeasure = BitConverter.ToDouble(mvarVerticeData, 20)
+                    If dblMeasure <= -1.0E+38 Then
+                        mvarPartNo = System.DBNull.Value
+                    Else
+                        mvarPartNo = dblMeasure
+                    End If
+                End If
+
+            Case eShapeType.shpMultiPoint, eShapeType.shpMultiPointM, eShapeType.shpMultiPointZ
+
+                intStartByte = 40 + ((VerticeNumber - 1) * 16)
+
+                dblX_Cord = BitConverter.ToDouble(mvarVerticeData, intStartByte)
+                dblY_Cord = BitConverter.ToDouble(mvarVerticeData, intStartByte + 8)
+
+                If mvarShapeType = eShapeType.shpMultiPointZ Then
+                    intStartByte = 56 + (mvarNoOfPoints * 16) + ((VerticeNumber - 1) * 8)
+                    dblZ_Cord = BitConverter.ToDouble(mvarVerticeData, intStartByte)
+                    intStartByte = 72 + (mvarNoOfPoints * 24) + ((VerticeNumber - 1) * 8)
+                    dblMeasure = BitConverter.ToDouble(mvarVerticeData, intStartByte)
+                    If dblMeasure <= -1.0E+38 Then
+                        mvarPartNo = System.DBNull.Value
+                    Else
+                        mvarPartNo = dblMeasure
+                    End If
+                End If
+
+                If mvarShapeType = eShapeType.shpMultiPointM Then
+                    intStartByte = 56 + (mvarNoOfPoints * 16) + ((VerticeNumber - 1) * 8)
+                    If intStartByte < UBound(mvarVerticeData) Then
+                        dblMeasure = BitConverter.ToDouble(mvarVerticeData, intStartByte)
+                        If dblMeasure <= -1.0E+38 Then
+                            mvarPartNo = System.DBNull.Value
+                        Else
+                            mvarPartNo = dblMeasure
+                        End If
+                    End If
+                End If
+
+            Case eShapeType.shpPolygon, eShapeType.shpPolyLine, eShapeType.shpPolygonM, eShapeType.shpPolyLineM, eShapeType.shpPolygonZ, eShapeType.shpPolyLineZ
+
+                intStartByte = 44 + (mvarNoOfParts * 4) + ((VerticeNumber - 1) * 16)
+
+                dblX_Cord = BitConverter.ToDouble(mvarVerticeData, intStartByte)
+                dblY_Cord = BitConverter.ToDouble(mvarVerticeData, intStartByte + 8)
+
+                If mvarShapeType = eShapeType.shpPolyLineZ Or mvarShapeType = eShapeType.shpPolygonZ Then
+
+                    intStartByte = 60 + (mvarNoOfParts * 4) + (mvarNoOfPoints * 16) + ((VerticeNumber - 1) * 8)
+                    dblZ_Cord = BitConverter.ToDouble(mvarVerticeData, intStartByte)
+
+                    intStartByte = 76 + (mvarNoOfParts * 4) + (mvarNoOfPoints * 24) + ((VerticeNumber - 1) * 8)
+                    dblMeasure = BitConverter.ToDouble(mvarVerticeData, intStartByte)
+                    If dblMeasure <= -1.0E+38 Then
+                        mvarPartNo = System.DBNull.Value
+                    Else
+                        mvarPartNo = dblMeasure
+                    End If
+
+                End If
+
+                If mvarShapeType = eShapeType.shpPolyLineM Or mvarShapeType = eShapeType.shpPolygonM Then
+
+                    intStartByte = 60 + (mvarNoOfParts * 4) + (mvarNoOfPoints * 16) + ((VerticeNumber - 1) * 8)
+                    If intStartByte < UBound(mvarVerticeData) Then
+                        dblMeasure = BitConverter.ToDouble(mvarVerticeData, intStartByte)
+                        If dblMeasure <= -1.0E+38 Then
+                            mvarPartNo = System.DBNull.Value
+                        Else
+                            mvarPartNo = dblMeasure
+                        End If
+                    End If
+                End If
+
+                For intLoop = 1 To mvarParts.Count
+                    With mvarParts.Item(intLoop)
+                        If VerticeNumber >= .Begins AndAlso VerticeNumber <= .Ends Then
+                            intCounter = intLoop
+                            Exit For
+                        End If
+                    End With
+                Next
+
+            Case eShapeType.shpMultiPatch
+
+                intStartByte = 44 + (mvarNoOfParts * 8) + ((VerticeNumber - 1) * 16)
+                dblX_Cord = BitConverter.ToDouble(mvarVerticeData, intStartByte)
+                dblY_Cord = BitConverter.ToDouble(mvarVerticeData, intStartByte + 8)
+
+
+                intStartByte = 60 + (mvarNoOfParts * 8) + (mvarNoOfPoints * 16) + ((VerticeNumber - 1) * 8)
+                dblZ_Cord = BitConverter.ToDouble(mvarVerticeData, intStartByte)
+
+                intStartByte = 76 + (mvarNoOfParts * 8) + (mvarNoOfPoints * 24) + ((VerticeNumber - 1) * 8)
+                If intStartByte < UBound(mvarVerticeData) Then
+                    dblMeasure = BitConverter.ToDouble(mvarVerticeData, intStartByte)
+                    If dblMeasure <= -1.0E+38 Then
+                        mvarPartNo = System.DBNull.Value
+                    Else
+                        mvarPartNo = dblMeasure
+                    End If
+                End If
+
+
+                For intLoop = 1 To mvarParts.Count
+                    With mvarParts.Item(intLoop)
+                        If VerticeNumber >= .Begins AndAlso VerticeNumber <= .Ends Then
+                            intCounter = intLoop
+                            mvarPartType = .PartType
+                            Exit For
+                        End If
+                    End With
+                Next
+        End Select
+
+
+        With OutVertice
+            .X_Cord = dblX_Cord
+            .Y_Cord = dblY_Cord
+            .PartNo = intCounter
+            .Measure = mvarPartNo
+            .Z_Cord = dblZ_Cord
+            .PartType = mvarPartType
+        End With
+
+        mdlShapeFiles.mvarVerticeChange = False
+    End Sub
+
+    Public Sub New()
+        MyBase.New()
+        mvarNoMatch = False
+        mvarFindXY = False
+
+        mvarTestForHole = False
+        mvarRetainData = False
+        mvarInternationalData = False
+        mvardbfDelimiter = "."
+        mvarLanguage = eLanguage.OEM
+        mvarReadmode = eReadMode.FullRead
+    End Sub
+
+    Public Delegate Sub ShapeCreatedEventHandler(ByVal RecordNumber As Integer)
+    Public Delegate Sub ShapeDeletedEventHandler(ByVal RecordNumber As Integer)
+    Public Delegate Sub ShapeModifiedEventHandler(ByVal RecordNumber As Integer, ByVal ChangeCollection As String)
+    Public Delegate Sub ShapeOpenedEventHandler(ByVal FileName As String)
+    Public Delegate Sub ShapePackedEventHandler()
+
+    Public Enum eDirection As Integer
+        Clockwise = 0
+        ANTICLOCKWISE = 1
+    End Enum
+
+    Public Enum eFieldType As Integer
+        shpNumeric = 19
+        shpDate = 8
+        shpText = 10
+        shpBoolean = 1
+        shpMemo = 12
+        shpDouble = 7
+        shpLong = 4
+        shpInteger = 3
+        shpSingle = 6
+        shpFloat = 20
+    End Enum
+
+    Public Enum eLanguage As Integer
+        OEM = 0
+        Codepage_437_US_MSDOS = 1
+        Codepage_850_International_MSDOS = 2
+        Codepage_1252_Windows_ANSI = 3
+        ANSI = 87
+        Codepage_737_Greek_MSDOS = 106
+        Codepage_852_EasernEuropean_MSDOS = 100
+        Codepage_857_Turkish_MSDOS = 107
+        Codepage_861_Icelandic_MSDOS = 103
+        Codepage_865_Nordic_MSDOS = 102
+        Codepage_866_Russian_MSDOS = 101
+        Codepage_950_Chinese_Windows = 120
+        Codepage_936_Chinese_Windows = 122
+        Codepage_932_Japanese_Windows = 123
+        Codepage_1255_Hebrew_Windows = 125
+        Codepage_1256_Arabic_Windows = 126
+        Codepage_1250_Eastern_European_Windows = 200
+        Codepage_1251_Russian_Windows = 201
+        Codepage_1254_Turkish_Windows = 202
+        Codepage_1253_Greek_Windows = 203
+    End Enum
+
+    Public Enum eNew As Integer
+        shpCreate = 1
+        shpOpen = 0
+    End Enum
+
+    Public Enum ePartType As Integer
+        shpTriangleStrip = 0
+        shpTriangleFan = 1
+        shpOuterRing = 2
+        shpInnerRing = 3
+        shpFirstRing = 4
+        shpRing = 5
+    End Enum
+
+    Public Enum eReadMode As Integer
+        FullRead = -1
+        HeaderOnly = 0
+        FastRead = 1
+    End Enum
+
+    Public Enum eShapeType As Integer
+        shpNull = 0
+        shpPoint = 1
+        shpPolyLine = 3
+        shpPolygon = 5
+        shpMultiPoint = 8
+        shpPointZ = 11
+        shpPolyLineZ = 13
+        shpPolygonZ = 15
+        shpMultiPointZ = 18
+        shpPointM = 21
+        shpPolyLineM = 23
+        shpPolygonM = 25
+        shpMultiPointM = 28
+        shpMultiPatch = 31
+    End Enum
+End Class
