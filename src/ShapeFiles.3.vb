@@ -3,6 +3,16 @@ Imports System.Math
 Imports System.Text
 Partial Public Class ShapeFiles
 #Region "Write Routines"
+    ' The box of the whole file, written into both headers.
+    Private mvarShapeFileXMin As Double
+    Private mvarShapeFileXMax As Double
+    Private mvarShapeFileYMin As Double
+    Private mvarShapeFileYMax As Double
+    Private mvarShapeFileZMin As Double
+    Private mvarShapeFileZMax As Double
+    Private mvarShapeFileMMin As Object
+    Private mvarShapeFileMMax As Object
+
     ''' <summary>
     ''' This appends one record for the current shape (mvarShapeType, mvarVertices, mvarParts) to
     ''' both the shape file and the index file. Both files must already exist with a 100-byte
@@ -717,6 +727,42 @@ Partial Public Class ShapeFiles
         mvarVerticeChange = False
 
     End Sub
+
+    ''' <summary>
+    ''' The content length, in 16-bit words, of the record WriteShapeRecord writes for the current
+    ''' shape: the bytes after the 8-byte record header.
+    ''' </summary>
+    Private Function CalcContentLength() As Integer
+        Dim Points As Integer = mvarVertices.Count
+        Dim PartCount As Integer = mvarParts.Count
+
+        Select Case mvarShapeType
+            Case eShapeType.shpPoint
+                CalcContentLength = 20
+            Case eShapeType.shpPointM
+                CalcContentLength = 28
+            Case eShapeType.shpPointZ
+                CalcContentLength = 36
+            Case eShapeType.shpMultiPoint
+                CalcContentLength = 40 + Points * 16
+            Case eShapeType.shpMultiPointM
+                CalcContentLength = 56 + Points * 24
+            Case eShapeType.shpMultiPointZ
+                CalcContentLength = 72 + Points * 32
+            Case eShapeType.shpPolygon, eShapeType.shpPolyLine
+                CalcContentLength = 44 + PartCount * 4 + Points * 16
+            Case eShapeType.shpPolygonM, eShapeType.shpPolyLineM
+                CalcContentLength = 60 + PartCount * 4 + Points * 24
+            Case eShapeType.shpPolygonZ, eShapeType.shpPolyLineZ
+                CalcContentLength = 76 + PartCount * 4 + Points * 32
+            Case eShapeType.shpMultiPatch
+                CalcContentLength = 76 + PartCount * 8 + Points * 32
+            Case Else
+                CalcContentLength = 4
+        End Select
+
+        CalcContentLength = CalcContentLength \ 2
+    End Function
 
 #End Region
 End Class

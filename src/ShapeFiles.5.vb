@@ -18,7 +18,7 @@ Partial Public Class ShapeFiles
 
     Private mvarFindXY As Boolean
 
-    Private Sub mvarVertices_VerticeAdded(ByVal PartNo As Short, ByVal PartType As Short, ByVal VerticeNo As Short, ByVal InsertBefore As Object)
+    Private Sub mvarVertices_VerticeAdded(ByVal PartNo As Short, ByVal PartType As Short, ByVal VerticeNo As Short, ByVal InsertBefore As Object) Handles mvarVertices.VerticeAdded
         If PartNo > mvarParts.Count Then
             mvarParts.Add(VerticeNo)
         End If
@@ -42,7 +42,7 @@ Partial Public Class ShapeFiles
         End If
     End Sub
 
-    Private Sub mvarVertices_VerticeRead(ByVal VerticeNumber As Integer, ByRef OutVertice As ArcViewShapeFileDLL.Vertice)
+    Private Sub mvarVertices_VerticeRead(ByVal VerticeNumber As Integer, ByRef OutVertice As ArcViewShapeFileDLL.Vertice) Handles mvarVertices.VerticeRead
         Dim intStartByte As Integer
         Dim intLoop As Short
         Dim dblMeasure As Double
@@ -225,6 +225,13 @@ Partial Public Class ShapeFiles
         mvardbfDelimiter = "."
         mvarLanguage = eLanguage.OEM
         mvarReadmode = eReadMode.FullRead
+        mvarsysDelimiter = LocaleInfo(14)
+        mvarYYYYMMDD = True
+    End Sub
+
+    Shared Sub New()
+        ' The dBase code pages of GetCodePageName, such as IBM437 and windows-1252.
+        System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
     End Sub
 
     Public Delegate Sub ShapeCreatedEventHandler(ByVal RecordNumber As Integer)
@@ -232,6 +239,219 @@ Partial Public Class ShapeFiles
     Public Delegate Sub ShapeModifiedEventHandler(ByVal RecordNumber As Integer, ByVal ChangeCollection As String)
     Public Delegate Sub ShapeOpenedEventHandler(ByVal FileName As String)
     Public Delegate Sub ShapePackedEventHandler()
+
+    Public Event ShapeOpened As ShapeOpenedEventHandler
+    Public Event ShapeCreated As ShapeCreatedEventHandler
+
+    ''' <summary>
+    ''' Opens a shapefile, with its .shx and .dbf beside it, or with shpCreate starts a new one of
+    ''' the given ShapeType. No record is current yet.
+    ''' </summary>
+    Public Sub OpenShape(ByVal ShapeFileName As String, Optional ByVal OpenMode As eNew = eNew.shpOpen, Optional ByVal ShapeType As eShapeType = eShapeType.shpNull)
+        Dim Header(99) As Byte
+
+        mvarShapeFile = ShapeFileName
+        mvarShapeIndex = VB.Left(ShapeFileName, Len(ShapeFileName) - 1) & "x"
+        mvarShapeDBF = VB.Left(ShapeFileName, Len(ShapeFileName) - 3) & "dbf"
+        mvarVertices = New Vertices
+        mvarParts = New Parts
+        mvarShapeFields = New ShapeFields
+        mvarFieldCount = 0
+        mvarCurrentRecord = 0
+        mvarShapeFileXMin = 0 : mvarShapeFileXMax = 0 : mvarShapeFileYMin = 0 : mvarShapeFileYMax = 0
+        mvarShapeFileZMin = 0 : mvarShapeFileZMax = 0
+        mvarShapeFileMMin = System.DBNull.Value : mvarShapeFileMMax = System.DBNull.Value
+
+        If OpenMode = eNew.shpCreate Then
+            ' A 100-byte header: file code 9994 and length 50 words big-endian, version 1000 and
+            ' the shape type little-endian, and a zero box.
+            Header(2) = &H27 : Header(3) = &HA
+            Header(27) = 50
+            Buffer.BlockCopy(BitConverter.GetBytes(1000), 0, Header, 28, 4)
+            Buffer.BlockCopy(BitConverter.GetBytes(CInt(ShapeType)), 0, Header, 32, 4)
+            System.IO.File.WriteAllBytes(mvarShapeFile, Header)
+            System.IO.File.WriteAllBytes(mvarShapeIndex, Header)
+            mvarShapeType = ShapeType
+            mvarEditMode = eEditNone.enNew
+            mvarShapeCount = 0
+        Else
+            Using ShapeStream As System.IO.FileStream = System.IO.File.OpenRead(mvarShapeFile)
+                ShapeStream.Read(Header, 0, 100)
+            End Using
+            mvarShapeType = BitConverter.ToInt32(Header, 32)
+            mvarEditMode = eEditNone.enNone
+            mvarShapeCount = (FileLen(mvarShapeIndex) - 100) \ 8
+            If System.IO.File.Exists(mvarShapeDBF) Then ReadDBFHeader()
+        End If
+
+        RaiseEvent ShapeOpened(ShapeFileName)
+    End Sub
+
+    ''' <summary>
+    ''' Makes record 1 to ShapeCount current and reads its shape and attributes. Below 1 sets BOF,
+    ''' above ShapeCount sets EOF, and reads nothing.
+    ''' </summary>
+    Public Sub MoveTo(ByVal Record As Integer)
+        mvarBOF = Record < 1
+        mvarEOF = Record > mvarShapeCount
+        If mvarBOF Or mvarEOF Then Exit Sub
+
+        mvarCurrentRecord = Record
+        mvarVertices = New Vertices
+        mvarParts = New Parts
+        ReadShapeRecord(Record)
+        If mvarFieldCount > 0 Then ReadDBFRecord(Record)
+    End Sub
+
+    Public Sub MoveFirst()
+        MoveTo(1)
+    End Sub
+
+    Public Sub MoveNext()
+        MoveTo(mvarCurrentRecord + 1)
+    End Sub
+
+    Public Sub MovePrevious()
+        MoveTo(mvarCurrentRecord - 1)
+    End Sub
+
+    Public Sub MoveLast()
+        MoveTo(mvarShapeCount)
+    End Sub
+
+    ''' <summary>
+    ''' Appends the shape built with Vertices.AddVertice, and the values set on ShapeFields, as
+    ''' the next record; then starts an empty shape.
+    ''' </summary>
+    Public Sub CreateShape()
+        WriteShapeRecord(mvarShapeCount + 1)
+        If mvarFieldCount > 0 Then WriteDBFRecord(mvarShapeCount + 1)
+        CalcMBRofShape(mvarShapeFile)
+        mvarShapeCount = mvarShapeCount + 1
+        RaiseEvent ShapeCreated(mvarShapeCount)
+
+        mvarVertices = New Vertices
+        mvarParts = New Parts
+        mvarShapeFields.Clear()
+    End Sub
+
+    Public ReadOnly Property ShapeType() As eShapeType
+        Get
+            ShapeType = mvarShapeType
+        End Get
+    End Property
+
+    Public ReadOnly Property ShapeCount() As Integer
+        Get
+            ShapeCount = mvarShapeCount
+        End Get
+    End Property
+
+    Public ReadOnly Property CurrentRecord() As Integer
+        Get
+            CurrentRecord = mvarCurrentRecord
+        End Get
+    End Property
+
+    Public ReadOnly Property BOF() As Boolean
+        Get
+            BOF = mvarBOF
+        End Get
+    End Property
+
+    Public ReadOnly Property EOF() As Boolean
+        Get
+            EOF = mvarEOF
+        End Get
+    End Property
+
+    Public ReadOnly Property NoMatch() As Boolean
+        Get
+            NoMatch = mvarNoMatch
+        End Get
+    End Property
+
+    Public ReadOnly Property Vertices() As Vertices
+        Get
+            Vertices = mvarVertices
+        End Get
+    End Property
+
+    Public ReadOnly Property Parts() As Parts
+        Get
+            Parts = mvarParts
+        End Get
+    End Property
+
+    Public ReadOnly Property ShapeFields() As ShapeFields
+        Get
+            ShapeFields = mvarShapeFields
+        End Get
+    End Property
+
+    ''' <summary>DBNull for shapes without an area, such as points and polylines.</summary>
+    Public ReadOnly Property ShapeArea() As Object
+        Get
+            ShapeArea = mvarShapeArea
+        End Get
+    End Property
+
+    Public ReadOnly Property CentroidX() As Object
+        Get
+            CentroidX = mvarCentroidX
+        End Get
+    End Property
+
+    Public ReadOnly Property CentroidY() As Object
+        Get
+            CentroidY = mvarCentroidY
+        End Get
+    End Property
+
+    Public ReadOnly Property Perimeter() As Object
+        Get
+            Perimeter = mvarPerimeter
+        End Get
+    End Property
+
+    ''' <summary>Whether reading a polygon tests each anticlockwise ring against the outer one.</summary>
+    Public Property TestForHole() As Boolean
+        Get
+            TestForHole = mvarTestForHole
+        End Get
+        Set(ByVal Value As Boolean)
+            mvarTestForHole = Value
+        End Set
+    End Property
+
+    Public Property ReadMode() As eReadMode
+        Get
+            ReadMode = mvarReadmode
+        End Get
+        Set(ByVal Value As eReadMode)
+            mvarReadmode = Value
+        End Set
+    End Property
+
+    ''' <summary>The .dbf code page: read from the table, written by AppendFieldDefs.</summary>
+    Public Property Language() As eLanguage
+        Get
+            Language = mvarLanguage
+        End Get
+        Set(ByVal Value As eLanguage)
+            mvarLanguage = Value
+        End Set
+    End Property
+
+    ''' <summary>True (the default) for dates stored as yyyymmdd, False for ddmmyyyy.</summary>
+    Public Property YYYYMMDD() As Boolean
+        Get
+            YYYYMMDD = mvarYYYYMMDD
+        End Get
+        Set(ByVal Value As Boolean)
+            mvarYYYYMMDD = Value
+        End Set
+    End Property
 
     Public Enum eDirection As Integer
         Clockwise = 0

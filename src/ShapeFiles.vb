@@ -135,22 +135,22 @@ Partial Public Class ShapeFiles
             Buffer.BlockCopy(locBytes, 0, DBFdata, nextFieldLocation + 1, locBytes.Length)
 
             Select Case tmpField.FieldType
-                Case eFieldType.ftText
+                Case eFieldType.shpText
                     DBFdata(nextFieldLocation + 12) = CByte(Asc("C"))
                     Exit Select
-                Case eFieldType.ftInteger, eFieldType.ftLong, eFieldType.ftSingle, eFieldType.ftDouble, eFieldType.ftNumeric
+                Case eFieldType.shpInteger, eFieldType.shpLong, eFieldType.shpSingle, eFieldType.shpDouble, eFieldType.shpNumeric
                     DBFdata(nextFieldLocation + 12) = CByte(Asc("N"))
                     Exit Select
-                Case eFieldType.ftDecimal
+                Case eFieldType.shpFloat
                     DBFdata(nextFieldLocation + 12) = CByte(Asc("F"))
                     Exit Select
-                Case eFieldType.ftDate
+                Case eFieldType.shpDate
                     DBFdata(nextFieldLocation + 12) = CByte(Asc("D"))
                     Exit Select
-                Case eFieldType.ftBoolean
+                Case eFieldType.shpBoolean
                     DBFdata(nextFieldLocation + 12) = CByte(Asc("L"))
                     Exit Select
-                Case eFieldType.ftMemo
+                Case eFieldType.shpMemo
                     ' Memo Field
                     DBFdata(nextFieldLocation + 12) = CByte(Asc("M"))
                     mvarMemoFound = True
@@ -206,7 +206,7 @@ Partial Public Class ShapeFiles
             Buffer.BlockCopy(test, 0, shapeData, 4, 4)
             test = BitConverter.GetBytes(1)
             Array.Reverse(test)
-            indexStream.Write(test, 0, 4)
+            Buffer.BlockCopy(test, 0, shapeData, 0, 4)
             test = BitConverter.GetBytes(0)
             ' Shape type 0 marks a null shape. It is little-endian, so it is not reversed.
             Buffer.BlockCopy(test, 0, shapeData, 8, 4)
@@ -236,6 +236,29 @@ Partial Public Class ShapeFiles
         shapeStream.Close()
         indexStream.Close()
         mvarShapeCount = 0
+    End Sub
+
+    ''' <summary>
+    ''' Writes the null shape that AppendFieldDefs writes as record 1 of the .shp and .shx; the
+    ''' first shape appended takes its place.
+    ''' </summary>
+    Private Sub AddNullShape()
+        ' .shp: record number 1, content length 2 words and shape type 0, for 56 words in all.
+        ' .shx: offset 50 and content length 2, for 54 words.
+        Dim shapeStream As FileStream = File.Open(mvarShapeFile, FileMode.Open, FileAccess.ReadWrite)
+        Dim indexStream As FileStream = File.Open(mvarShapeIndex, FileMode.Open, FileAccess.ReadWrite)
+
+        shapeStream.Seek(100, SeekOrigin.Begin)
+        shapeStream.Write(New Byte() {0, 0, 0, 1, 0, 0, 0, 2, 0, 0, 0, 0}, 0, 12)
+        shapeStream.Seek(24, SeekOrigin.Begin)
+        shapeStream.Write(New Byte() {0, 0, 0, 56}, 0, 4)
+        indexStream.Seek(100, SeekOrigin.Begin)
+        indexStream.Write(New Byte() {0, 0, 0, 50, 0, 0, 0, 2}, 0, 8)
+        indexStream.Seek(24, SeekOrigin.Begin)
+        indexStream.Write(New Byte() {0, 0, 0, 54}, 0, 4)
+
+        shapeStream.Close()
+        indexStream.Close()
     End Sub
 
 #End Region

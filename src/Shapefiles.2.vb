@@ -322,9 +322,9 @@ Partial Public Class ShapeFiles
                     aPart.MBRYMin = CDbl(mvarPartYMin)
                     aPart.Area = Area2(PartIndex) * 0.5 * -1
                     If IsDBNull(mvarShapeArea) Then
-                        mvarShapeArea = Area2(PartIndex) * 0.5
+                        mvarShapeArea = Area2(PartIndex) * 0.5 * -1
                     Else
-                        mvarShapeArea = mvarShapeArea + (Area2(PartIndex) * 0.5)
+                        mvarShapeArea = mvarShapeArea + (Area2(PartIndex) * 0.5 * -1)
                     End If
                     If Area2(PartIndex) <> 0 Then
                         aPart.CentroidX = Xmean2(PartIndex) / (6 * (Area2(PartIndex) * 0.5))
@@ -498,6 +498,7 @@ Partial Public Class ShapeFiles
             PartCounter = 1
 
             For PartIndex = 2 To mvarNoOfParts
+                aPart = mvarParts.Item(PartIndex)
 
                 If mvarPartXMin > aPart.MBRXMin Then
 
@@ -530,8 +531,6 @@ Partial Public Class ShapeFiles
             Next PartIndex
 
             aPart = Nothing
-
-            mvarShapeArea = 0
 
             For PartIndex = 1 To mvarNoOfParts
                 sCrossovers = 0
@@ -720,6 +719,103 @@ CloseFiles:
             End With
         Next
         mvarFieldChange = False
+
+    End Sub
+
+    ''' <summary>
+    ''' Writes the values of mvarShapeFields as record RecordNumber of the table and raises the
+    ''' header's record count to it. An empty value is written as blanks.
+    ''' </summary>
+    Private Sub WriteDBFRecord(ByVal RecordNumber As Integer)
+
+        Dim dbfStream As FileStream
+        Dim FieldIndex As Short
+        Dim FilePosition As Integer
+        Dim TempContent As String
+        Dim bytes() As Byte
+        Dim tempBytes() As Byte
+
+        ReDim bytes(dbfRecordlength - 1)
+        ' The deletion flag and every unused byte are blanks.
+        Array.Fill(bytes, CByte(32))
+
+        FilePosition = 1
+        For FieldIndex = 1 To mvarFieldCount
+            With mvarShapeFields.Item(FieldIndex)
+                If IsDBNull(.Value) Or IsNothing(.Value) Then
+                    TempContent = ""
+                Else
+                    Select Case .FieldType
+                        Case eFieldType.shpDate
+                            TempContent = Format(CDate(.Value), "yyyyMMdd")
+                        Case eFieldType.shpBoolean
+                            TempContent = IIf(CBool(.Value), "T", "F")
+                        Case eFieldType.shpNumeric, eFieldType.shpFloat, eFieldType.shpInteger, eFieldType.shpLong, eFieldType.shpSingle, eFieldType.shpDouble
+                            ' Right-aligned, with FieldDecimal decimals after a '.'.
+                            TempContent = CDbl(.Value).ToString("F" & .FieldDecimal, System.Globalization.CultureInfo.InvariantCulture)
+                            TempContent = Space(.FieldSize - Len(TempContent)) & TempContent
+                        Case Else
+                            TempContent = .Value
+                    End Select
+                End If
+                tempBytes = StrToByteArray(TempContent)
+                Buffer.BlockCopy(tempBytes, 0, bytes, FilePosition, Min(tempBytes.Length, .FieldSize))
+                FilePosition = FilePosition + .FieldSize
+            End With
+        Next
+
+        dbfStream = File.Open(mvarShapeDBF, FileMode.Open, FileAccess.ReadWrite)
+        dbfStream.Seek(dbfHeaderLength + (dbfRecordlength * (RecordNumber - 1)), SeekOrigin.Begin)
+        dbfStream.Write(bytes, 0, dbfRecordlength)
+        dbfStream.Seek(4, SeekOrigin.Begin)
+        dbfStream.Write(BitConverter.GetBytes(RecordNumber), 0, 4)
+        dbfStream.Close()
+
+    End Sub
+
+    ''' <summary>
+    ''' Reads the table's header: its header and record lengths, its language byte and its field
+    ''' definitions, into mvarShapeFields.
+    ''' </summary>
+    Private Sub ReadDBFHeader()
+
+        Dim dbfStream As FileStream
+        Dim bytes() As Byte
+        Dim FilePosition As Integer
+        Dim FieldName(10) As Byte
+        Dim FieldType As eFieldType
+
+        dbfStream = File.Open(mvarShapeDBF, FileMode.Open, FileAccess.Read)
+        ReDim bytes(31)
+        dbfStream.Read(bytes, 0, 32)
+        dbfHeaderLength = BitConverter.ToInt16(bytes, 8)
+        dbfRecordlength = BitConverter.ToInt16(bytes, 10)
+        mvarLanguage = bytes(29)
+
+        ReDim bytes(dbfHeaderLength - 1)
+        dbfStream.Seek(0, SeekOrigin.Begin)
+        dbfStream.Read(bytes, 0, dbfHeaderLength)
+        dbfStream.Close()
+
+        ' A 32-byte descriptor a field from byte 32 on, up to the 0x0D byte: the name in 11 bytes,
+        ' the type letter at +11, the size at +16 and the decimals at +17.
+        mvarShapeFields = New ShapeFields
+        For FilePosition = 32 To dbfHeaderLength - 32 Step 32
+            If bytes(FilePosition) = 13 Then Exit For
+            Buffer.BlockCopy(bytes, FilePosition, FieldName, 0, 11)
+            Select Case Chr(bytes(FilePosition + 11))
+                Case "C" : FieldType = eFieldType.shpText
+                Case "N" : FieldType = eFieldType.shpNumeric
+                Case "F" : FieldType = eFieldType.shpFloat
+                Case "D" : FieldType = eFieldType.shpDate
+                Case "L" : FieldType = eFieldType.shpBoolean
+                Case "M" : FieldType = eFieldType.shpMemo
+                Case Else : FieldType = 0
+            End Select
+            mvarShapeFields.Add(ByteArrayToString(FieldName), FieldType, bytes(FilePosition + 16), bytes(FilePosition + 17))
+        Next
+        mvarFieldCount = mvarShapeFields.Count
+        mvardbfDelimiter = SetDelimiter(mvarLanguage)
 
     End Sub
 

@@ -92,6 +92,63 @@ Partial Public Class ShapeFiles
     End Sub
 
     ''' <summary>
+    ''' From StartRecord on, moves to the first record whose shape holds the point: a point or
+    ''' multipoint vertex equal to it, a polyline segment it lies on, or a polygon that contains
+    ''' it or whose boundary it lies on. FindNext goes on with the same point. If none holds it,
+    ''' NoMatch is True and the current record is left unchanged.
+    ''' </summary>
+    Public Sub FindbyCoord(ByVal X As Double, ByVal Y As Double, Optional ByVal StartRecord As Integer = 1)
+
+        Dim iRecord As Integer
+        Dim iCurrent As Integer
+        Dim iPart As Integer
+        Dim iVertice As Integer
+        Dim iCrossovers As Integer
+
+        mvarFindX = X
+        mvarFindY = Y
+        mvarFindXY = True
+        mvarNoMatch = True
+        iCurrent = mvarCurrentRecord
+
+        For iRecord = StartRecord To mvarShapeCount
+
+            MoveTo(iRecord)
+            iCrossovers = 0
+
+            Select Case mvarRecordShapeType
+
+                Case eShapeType.shpPolyLine, eShapeType.shpPolyLineM, eShapeType.shpPolyLineZ, eShapeType.shpPolygon, eShapeType.shpPolygonM, eShapeType.shpPolygonZ
+
+                    ' Over all rings, so that a point in a hole crosses an even number of times.
+                    For iPart = 1 To mvarParts.Count
+                        For iVertice = mvarParts(iPart).Begins + 1 To mvarParts(iPart).Ends
+                            With mvarVertices(iVertice - 1)
+                                If IsPointOnLine(X, Y, .X_Cord, .Y_Cord, mvarVertices(iVertice).X_Cord, mvarVertices(iVertice).Y_Cord) Then mvarNoMatch = False
+                                If FindCrossover(X, Y, .X_Cord, .Y_Cord, mvarVertices(iVertice).X_Cord, mvarVertices(iVertice).Y_Cord) Then iCrossovers = iCrossovers + 1
+                            End With
+                        Next
+                    Next
+
+                    If iCrossovers Mod 2 = 1 And mvarRecordShapeType <> eShapeType.shpPolyLine And mvarRecordShapeType <> eShapeType.shpPolyLineM And mvarRecordShapeType <> eShapeType.shpPolyLineZ Then mvarNoMatch = False
+
+                Case Else
+
+                    For iVertice = 1 To mvarVertices.Count
+                        If mvarVertices(iVertice).X_Cord = X And mvarVertices(iVertice).Y_Cord = Y Then mvarNoMatch = False
+                    Next
+
+            End Select
+
+            If Not mvarNoMatch Then Exit Sub
+
+        Next
+
+        If iCurrent > 0 Then MoveTo(iCurrent) Else mvarCurrentRecord = 0
+
+    End Sub
+
+    ''' <summary>
     ''' Splits the query into sections at " AND ", " OR ", "(" and ")" and resolves each section
     ''' against the record line. It then combines the results strictly left to right, with no
     ''' AND-before-OR precedence. For example, "A OR B AND C" is evaluated as (A OR B) AND C.
@@ -209,22 +266,20 @@ Partial Public Class ShapeFiles
                 ReDim Preserve iSearchPar(iTotQs)
 
                 bQueryFind(iTotQs) = ResolveSQLFromText(sSectionStr, InputLine)
+                iSearchPar(iTotQs) = iParanthes
 
             End If
 
-            ' The operator after section i is stored at index i (1 = AND, 2 = OR), together with
-            ' the depth at which it was met.
+            ' The operator after section i is stored at index i (1 = AND, 2 = OR).
             If Left(sQuery, 5) = " AND " Then
 
                 sQuery = Right(sQuery, Len(sQuery) - 5)
                 iSearchOp(iTotQs) = 1
-                iSearchPar(iTotQs) = iParanthes
 
             ElseIf Left(sQuery, 4) = " OR " Then
 
                 sQuery = Right(sQuery, Len(sQuery) - 4)
                 iSearchOp(iTotQs) = 2
-                iSearchPar(iTotQs) = iParanthes
 
             ElseIf Left(sQuery, 1) = "(" Then
 
@@ -240,8 +295,6 @@ Partial Public Class ShapeFiles
 
         Loop
 
-        ' The last section has no operator after it, so its depth is recorded here.
-        iSearchPar(iTotQs) = iParanthes
         bTotFind = bQueryFind(1)
 
         ' Sections at the same depth fold into bTotFind one by one, using the operator that
@@ -264,14 +317,13 @@ Partial Public Class ShapeFiles
 
                 End If
 
-                ' The last operator used at the outer level is what joins a following group to
-                ' bTotFind.
                 iOperator = iSearchOp(iCount - 1)
 
             Else
 
                 ' A run of sections at a different depth is first folded into bGrupFind on its
-                ' own, then merged into bTotFind through iOperator.
+                ' own, then merged into bTotFind through iOperator, the operator before it.
+                iOperator = iSearchOp(iCount - 1)
                 bGrupFind = bQueryFind(iCount)
                 iParanthePrev = iSearchPar(iCount)
                 iCount = iCount + 1
@@ -302,12 +354,13 @@ Partial Public Class ShapeFiles
                     iCount = iCount + 1
 
                 Loop
+                iCount = iCount - 1
 
                 If Not bTotFind Then
 
                     If bGrupFind Then
 
-                        If iOperator = 1 Then bTotFind = True
+                        If iOperator = 2 Then bTotFind = True
 
                     End If
 
@@ -322,6 +375,84 @@ Partial Public Class ShapeFiles
         Next
 
         FindFromQuery = bTotFind
+
+    End Function
+
+    ''' <summary>
+    ''' Resolves one section, "FIELD op value" with op one of =, <>, <, >, <=, >=, or "FIELD IN
+    ''' (value, ...)", against the record line. A value is 'quoted text' or a number; numeric and
+    ''' float fields compare as numbers, the others as text.
+    ''' </summary>
+    Private Function ResolveSQLFromText(ByVal Section As String, ByVal InputLine As String) As Boolean
+
+        Dim sField As String
+        Dim sOperator As String
+        Dim sValues() As String
+        Dim sValue As String
+        Dim sContent As String
+        Dim iPos As Integer
+        Dim iField As Short
+        Dim iCompare As Integer
+        Dim bNumeric As Boolean
+
+        ' The field name runs up to the first blank or comparison sign.
+        Section = Trim(Section)
+        iPos = 1
+        Do While iPos <= Len(Section) AndAlso InStr(" =<>", Mid(Section, iPos, 1)) = 0
+            iPos = iPos + 1
+        Loop
+        sField = Left(Section, iPos - 1)
+        Section = Trim(Mid(Section, iPos))
+
+        If Left(Section, 3) = "IN " Or Left(Section, 3) = "IN(" Then
+            sOperator = "="
+            Section = Trim(Mid(Section, 3))
+            sValues = Split(Mid(Section, 2, Len(Section) - 2), ",")
+        Else
+            iPos = 1
+            Do While iPos <= Len(Section) AndAlso InStr("=<>", Mid(Section, iPos, 1)) > 0
+                iPos = iPos + 1
+            Loop
+            sOperator = Left(Section, iPos - 1)
+            sValues = New String() {Mid(Section, iPos)}
+        End If
+
+        ' The field's text starts after the sizes of the fields before it.
+        iPos = 1
+        For iField = 1 To mvarFieldCount
+            If UCase(mvarShapeFields.Item(iField).FieldName) = sField Then Exit For
+            iPos = iPos + mvarShapeFields.Item(iField).FieldSize
+        Next
+        If iField > mvarFieldCount Then
+            Err.Raise(-2147219484, , "Invalid Query: the field " + sField + " is not in the table")
+        End If
+
+        With mvarShapeFields.Item(iField)
+            sContent = Trim(Mid(InputLine, iPos, .FieldSize))
+            bNumeric = .FieldType = eFieldType.shpNumeric Or .FieldType = eFieldType.shpFloat
+        End With
+
+        For Each sValue In sValues
+            sValue = Trim(sValue)
+            If Left(sValue, 1) = Chr(39) Then sValue = Mid(sValue, 2, Len(sValue) - 2)
+
+            If bNumeric Then
+                iCompare = Math.Sign(Val(sContent) - Val(sValue))
+            Else
+                iCompare = StrComp(sContent, sValue, CompareMethod.Binary)
+            End If
+
+            Select Case sOperator
+                Case "=" : ResolveSQLFromText = iCompare = 0
+                Case "<>" : ResolveSQLFromText = iCompare <> 0
+                Case "<" : ResolveSQLFromText = iCompare < 0
+                Case ">" : ResolveSQLFromText = iCompare > 0
+                Case "<=" : ResolveSQLFromText = iCompare <= 0
+                Case ">=" : ResolveSQLFromText = iCompare >= 0
+            End Select
+
+            If ResolveSQLFromText Then Exit For
+        Next
 
     End Function
 
@@ -704,14 +835,15 @@ Partial Public Class ShapeFiles
 
                             'MultiPointM: Box, NumPoints, Points, M range, M values
 
+                            stream.Seek(iShpRecOffset + 36, IO.SeekOrigin.Begin)
+                            stream.Read(BytesW1, 0, 4)
+
+                            ' The M range follows 4 bytes of type, 32 of box, 4 of count and
+                            ' 16 per point. For example, 3 points put it at 40 + 48 = 88.
+                            iNPoints = System.BitConverter.ToInt32(BytesW1, 0)
+
                             If iShpRecLen > 40 + iNPoints * 16 Then
 
-                                stream.Seek(iShpRecOffset + 36, IO.SeekOrigin.Begin)
-                                stream.Read(BytesW1, 0, 4)
-
-                                ' The M range follows 4 bytes of type, 32 of box, 4 of count and
-                                ' 16 per point. For example, 3 points put it at 40 + 48 = 88.
-                                iNPoints = System.BitConverter.ToInt32(BytesW1, 0)
                                 'Position of the M range
                                 stream.Seek(iShpRecOffset + 40 + iNPoints * 16, IO.SeekOrigin.Begin)
 
@@ -727,20 +859,20 @@ Partial Public Class ShapeFiles
 
                             'PolyLineM / PolygonM: Box, NumParts, NumPoints, Parts, Points, M range, M values
 
+                            '1. NumParts Position 36 Bytes
+                            stream.Seek(iShpRecOffset + 36, IO.SeekOrigin.Begin)
+                            stream.Read(BytesW1, 0, 4)
+
+                            ' The M range follows 44 header bytes, 4 bytes per part index and
+                            ' 16 per point. For example, 2 parts and 5 points put it at 44 + 8
+                            ' + 80 = 132.
+                            iNParts = System.BitConverter.ToInt32(BytesW1, 0)
+
+                            '2. NumPoints Position 40 Bytes
+                            stream.Read(BytesW1, 0, 4)
+                            iNPoints = System.BitConverter.ToInt32(BytesW1, 0)
+
                             If iShpRecLen > 44 + iNParts * 4 + iNPoints * 16 Then
-
-                                '1. NumParts Position 36 Bytes
-                                stream.Seek(iShpRecOffset + 36, IO.SeekOrigin.Begin)
-                                stream.Read(BytesW1, 0, 4)
-
-                                ' The M range follows 44 header bytes, 4 bytes per part index and
-                                ' 16 per point. For example, 2 parts and 5 points put it at 44 + 8
-                                ' + 80 = 132.
-                                iNParts = System.BitConverter.ToInt32(BytesW1, 0)
-
-                                '2. NumPoints Position 40 Bytes
-                                stream.Read(BytesW1, 0, 4)
-                                iNPoints = System.BitConverter.ToInt32(BytesW1, 0)
 
                                 '3. M Min Position
                                 stream.Seek(iShpRecOffset + 44 + iNParts * 4 + iNPoints * 16, IO.SeekOrigin.Begin)
@@ -898,8 +1030,8 @@ Partial Public Class ShapeFiles
                     dYMax = Max(dYMax_Temp, dYMax)
                     dZMin = Min(dZMin_Temp, dZMin)
                     dZMax = Max(dZMax_Temp, dZMax)
-                    dMMin = Min(dMMin_Temp, dMMin)
-                    dMMax = Max(dMMax_Temp, dMMax)
+                    If Not IsDBNull(dMMin_Temp) Then dMMin = If(IsDBNull(dMMin), dMMin_Temp, Min(dMMin_Temp, dMMin))
+                    If Not IsDBNull(dMMax_Temp) Then dMMax = If(IsDBNull(dMMax), dMMax_Temp, Max(dMMax_Temp, dMMax))
 
                 End If
 
@@ -1070,6 +1202,23 @@ Partial Public Class ShapeFiles
             End If
 
         End If
+
+    End Function
+
+    ''' <summary>
+    ''' Tests whether the ray from (Px, Py) towards +X crosses the segment from (X1, Y1) to
+    ''' (X2, Y2). A segment counts when one end lies above the ray and the other on or below it,
+    ''' so a vertex on the ray is counted once. With xTolerance, a crossing up to that far left
+    ''' of the point counts too.
+    ''' </summary>
+    Private Function FindCrossover(ByVal Px As Double, ByVal PY As Double, _
+                                   ByVal X1 As Double, ByVal Y1 As Double, _
+                                   ByVal X2 As Double, ByVal Y2 As Double, _
+                                   Optional ByVal xTolerance As Double = 0) As Boolean
+
+        If (Y1 > PY) = (Y2 > PY) Then Exit Function
+
+        FindCrossover = X1 + (PY - Y1) * (X2 - X1) / (Y2 - Y1) > Px - xTolerance
 
     End Function
 
