@@ -126,7 +126,7 @@ Partial Public Class ShapeFiles
                 mvarShapeMMax = mvarShapeMMin
 
                 If mvarReadmode <> eReadMode.FastRead Then
-                    aVertice = mvarVertices.AddVertice(mvarShapeXMax, mvarShapeYMax, 0, mvarShapeMMin, Nothing, ArcViewShapeFileDLL.Vertices.crpPartType.shpTriangleStrip, Nothing)
+                    aVertice = mvarVertices.AddVertice(mvarShapeXMax, mvarShapeYMax, 0, If(mvarShapeMMin > -1.0E+38, mvarShapeMMin, Nothing), Nothing, ArcViewShapeFileDLL.Vertices.crpPartType.shpTriangleStrip, Nothing)
                 End If
 
                 mvarNoOfPoints = 1
@@ -141,7 +141,7 @@ Partial Public Class ShapeFiles
                 mvarShapeZMax = mvarShapeZMin
 
                 If mvarReadmode <> eReadMode.FastRead Then
-                    aVertice = mvarVertices.AddVertice(mvarShapeXMin, mvarShapeYMin, 0, mvarShapeMMin, mvarShapeZMin, ArcViewShapeFileDLL.Vertices.crpPartType.shpTriangleStrip, Nothing)
+                    aVertice = mvarVertices.AddVertice(mvarShapeXMin, mvarShapeYMin, 0, If(mvarShapeMMin > -1.0E+38, mvarShapeMMin, Nothing), mvarShapeZMin, ArcViewShapeFileDLL.Vertices.crpPartType.shpTriangleStrip, Nothing)
                 End If
 
                 mvarNoOfPoints = 1
@@ -192,6 +192,7 @@ Partial Public Class ShapeFiles
 
                         mvarShapeMMin = BitConverter.ToDouble(mvarVerticeData, VerticeContent)
                         mvarShapeMMax = BitConverter.ToDouble(mvarVerticeData, VerticeContent + 8)
+                        VerticeContent = VerticeContent + 16
 
                         If mvarReadmode <> eReadMode.FastRead Then
                             For FilePosition = 1 To mvarNoOfPoints
