@@ -224,7 +224,8 @@ Partial Public Class ShapeFiles
         iTotQs = 0
         sQuery = sOrQuery
 
-        ' iParanthes tracks the nesting depth, starting at 1 for the outer level.
+        ' iParanthes numbers the runs of sections, starting at 1: each "(" and each ")" starts a
+        ' new run, so that each bracketed group and the sections after it are runs of their own.
         Do While Len(Trim(sQuery)) > 0
             sSectionStr = Nothing
 
@@ -240,7 +241,7 @@ Partial Public Class ShapeFiles
             Loop
 
             ' For an IN list, the parenthesised values are kept inside the section up to and
-            ' including ")", so those brackets do not change the depth. For example, CITY IN
+            ' including ")", so those brackets do not start a run. For example, CITY IN
             ' ('A','B') stays one section.
             If Right(sSectionStr, 4) = " IN " Then
 
@@ -289,7 +290,7 @@ Partial Public Class ShapeFiles
             ElseIf Left(sQuery, 1) = ")" Then
 
                 sQuery = Right(sQuery, Len(sQuery) - 1)
-                iParanthes = iParanthes - 1
+                iParanthes = iParanthes + 1
 
             End If
 
@@ -297,7 +298,7 @@ Partial Public Class ShapeFiles
 
         bTotFind = bQueryFind(1)
 
-        ' Sections at the same depth fold into bTotFind one by one, using the operator that
+        ' Sections of the same run fold into bTotFind one by one, using the operator that
         ' follows the previous section.
         For iCount = 2 To iTotQs
 
@@ -321,8 +322,8 @@ Partial Public Class ShapeFiles
 
             Else
 
-                ' A run of sections at a different depth is first folded into bGrupFind on its
-                ' own, then merged into bTotFind through iOperator, the operator before it.
+                ' A new run of sections is first folded into bGrupFind on its own, then merged
+                ' into bTotFind through iOperator, the operator before it.
                 iOperator = iSearchOp(iCount - 1)
                 bGrupFind = bQueryFind(iCount)
                 iParanthePrev = iSearchPar(iCount)

@@ -77,7 +77,8 @@ Public Class FindTests
             {"C = 'T' AND (A = 'T' OR B = 'T')", Function(a, b, c) c And (a Or b)},
             {"A = 'T' AND (B = 'T' OR C = 'T')", Function(a, b, c) a And (b Or c)},
             {"C = 'T' OR (A = 'T' AND B = 'T')", Function(a, b, c) c Or (a And b)},
-            {"A = 'T' AND (B = 'T' OR C = 'T') AND C = 'F'", Function(a, b, c) a And (b Or c) And Not c}}
+            {"A = 'T' AND (B = 'T' OR C = 'T') AND C = 'F'", Function(a, b, c) a And (b Or c) And Not c},
+            {"(A = 'T' OR B = 'T') AND (B = 'F' OR C = 'T')", Function(a, b, c) (a Or b) And (Not b Or c)}}
         For Each Query In Cases
             Dim Expected = Enumerable.Range(0, 8).Where(Function(i) Query.Value(i And 1, i And 2, i And 4)).Select(Function(i) i + 1)
             Assert.True(Expected.SequenceEqual(Matches(sf, Query.Key)), Query.Key)
