@@ -15,7 +15,7 @@ Public Class ShapeField
             Value = mvarValue
         End Get
         Set(ByVal Value As Object)
-            If Not mvarValue.Equals(Value) Then mdlShapeFiles.mvarFieldChange = True
+            If Not Object.Equals(mvarValue, Value) Then mdlShapeFiles.mvarFieldChange = True
             mvarValue = Value
         End Set
     End Property

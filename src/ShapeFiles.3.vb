@@ -634,11 +634,11 @@ Partial Public Class ShapeFiles
                     mvarShapeFileZMax = Max(.zMax, mvarShapeFileZMax)
                     If Not IsDBNull(.mMin) Then
                         If .mMin > -1.0E+38 Then _
-                            mvarShapeFileMMin = Max(.mMin, .mMin)
+                            mvarShapeFileMMin = If(IsDBNull(mvarShapeFileMMin), .mMin, Min(.mMin, mvarShapeFileMMin))
                     End If
                     If Not IsDBNull(.mMax) Then
                         If .mMax > -1.0E+38 Then _
-                            mvarShapeFileMMin = Max(.mMax, .mMax)
+                            mvarShapeFileMMax = If(IsDBNull(mvarShapeFileMMax), .mMax, Max(.mMax, mvarShapeFileMMax))
                     End If
                 End If
             End If

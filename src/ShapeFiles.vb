@@ -216,12 +216,15 @@ Partial Public Class ShapeFiles
             shapeStream.Write(shapeData, 0, 12)
 
             ' The file length at offset 24 is a big-endian count of 16-bit words: 56 words = 112
-            ' bytes, the 100-byte header plus the 12-byte null record.
+            ' bytes, the 100-byte header plus the 12-byte null record. The index holds the header
+            ' and one 8-byte entry: 54 words = 108 bytes.
             test = BitConverter.GetBytes(56)
             Array.Reverse(test)
             shapeStream.Seek(24, SeekOrigin.Begin)
             indexStream.Seek(24, SeekOrigin.Begin)
             shapeStream.Write(test, 0, 4)
+            test = BitConverter.GetBytes(54)
+            Array.Reverse(test)
             indexStream.Write(test, 0, 4)
         Else
             ' With no records, both files are just their header: 50 words = 100 bytes.

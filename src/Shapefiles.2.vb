@@ -274,7 +274,7 @@ Partial Public Class ShapeFiles
                     aPart = mvarParts.Item(PartIndex)
 
                     If mvarShapeType = eShapeType.shpMultiPatch Then
-                        mvarVertices.Item(PartIndex).PartType = CShort(aPart.PartType)
+                        mvarVertices.Item(aPart.Begins).PartType = CShort(aPart.PartType)
                     End If
 
                     Area2(PartIndex) = 0
@@ -647,10 +647,11 @@ CloseFiles:
 
                             .Value = VB.RTrim(TempContent)
 
+                        ' Val reads only '.', so the locale's separator goes back to '.' for it.
                         Case 19
 
                             If mvarsysDelimiter <> "." Then TempContent = VB.Replace(TempContent, mvardbfDelimiter, mvarsysDelimiter)
-                            .Value = Val(TempContent)
+                            .Value = Val(VB.Replace(TempContent, mvarsysDelimiter, "."))
 
                         Case 20
 
@@ -659,9 +660,9 @@ CloseFiles:
                                 TestDate = CShort(Val(VB.Right$(TempContent, Len(TempContent) - InStr(UCase$(TempContent), "E"))))
                                 TempContent = VB.Left$(TempContent, InStr(UCase$(TempContent), "E") - 1)
                                 If mvarsysDelimiter <> "." Then TempContent = VB.Replace(TempContent, mvardbfDelimiter, mvarsysDelimiter)
-                                .Value = Val(TempContent) * (10 ^ TestDate)
+                                .Value = Val(VB.Replace(TempContent, mvarsysDelimiter, ".")) * (10 ^ TestDate)
                             Else
-                                .Value = Val(TempContent)
+                                .Value = Val(VB.Replace(TempContent, mvarsysDelimiter, "."))
                             End If
 
                         Case 1

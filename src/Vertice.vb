@@ -64,7 +64,7 @@ Option Explicit On
         End Get
         Set(ByVal Value As Object)
 
-            If Not mvarMeasure.Equals(Value) Then mdlShapeFiles.mvarVerticeChange = True
+            If Not Object.Equals(mvarMeasure, Value) Then mdlShapeFiles.mvarVerticeChange = True
 
             mvarMeasure = Value
         End Set

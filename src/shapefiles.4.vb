@@ -691,6 +691,7 @@ Partial Public Class ShapeFiles
         Dim dMMax_Temp As Object
 
         Dim bytesA() As Byte
+        Dim bExtents As Boolean
 
         iNumRecords = 0
         iShpRecLen = 0
@@ -1006,9 +1007,9 @@ Partial Public Class ShapeFiles
 
             End If
 
-            ' The running extents are replaced rather than merged while their four X/Y values sum
-            ' to zero, which is the case until the first record is taken.
-            If dXMin + dXMax + dYMin + dYMax = 0 Then
+            ' The running extents are replaced rather than merged until the first record that is
+            ' not a null shape is taken.
+            If Not bExtents Then
 
                 dXMin = dXMin_Temp
                 dXMax = dXMax_Temp
@@ -1018,6 +1019,7 @@ Partial Public Class ShapeFiles
                 dZMax = dZMax_Temp
                 dMMin = dMMin_Temp
                 dMMax = dMMax_Temp
+                bExtents = mvarRecordShapeType <> eShapeType.shpNull
 
             Else
 

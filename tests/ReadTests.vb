@@ -1,3 +1,5 @@
+Imports System.Globalization
+
 ''' <summary>Opening shapefiles written by shapelib and reading their records.</summary>
 Public Class ReadTests
     Private Shared Function Open(Name As String, Optional TestForHole As Boolean = False, Optional ReadMode As ShapeFiles.eReadMode = ShapeFiles.eReadMode.FullRead) As ShapeFiles
@@ -115,24 +117,35 @@ Public Class ReadTests
         Assert.Equal(75.0, CDbl(sf.ShapeArea))
     End Sub
 
-    <Fact>
-    Public Sub ReadsEachFieldType()
-        Dim Shp = CopyOf("points")
-        WriteDbf(Shp, 0, {"NAME C 8 0", "POP N 9 2", "RATE F 10 0", "FOUNDED D 8 0", "CAPITAL L 1 0"},
-                 " " & "Berlin".PadRight(8) & "1234.50".PadLeft(9) & "1.5E+03".PadLeft(10) & "20240315T",
-                 "*" & "Paris".PadRight(8) & "1.00".PadLeft(9) & "1".PadLeft(10) & "20000101F",
-                 " ")
-        Dim sf As New ShapeFiles
-        sf.OpenShape(Shp)
-        sf.MoveFirst()
-        Assert.Equal(New Object() {"Berlin", 1234.5, 1500.0, #3/15/2024#, True}, Enumerable.Range(1, 5).Select(Function(i) sf.ShapeFields(i).Value))
-        Assert.Equal(ShapeFiles.eFieldType.shpFloat, sf.ShapeFields("RATE").FieldType)
-        Assert.False(sf.ShapeFields.isDeleted)
-        sf.MoveNext()
-        Assert.True(sf.ShapeFields.isDeleted)
-        Assert.False(sf.ShapeFields("CAPITAL").Value)
-        sf.MoveNext()
-        Assert.All(Enumerable.Range(1, 5), Sub(i) Assert.True(IsDBNull(sf.ShapeFields(i).Value)))
+    <Theory>
+    <InlineData("en-US", 0)>
+    <InlineData("de-DE", 0)>
+    <InlineData("de-DE", 3)>
+    Public Sub ReadsEachFieldType(Culture As String, Language As Byte)
+        ' A locale whose decimal separator is a comma reads the same numbers, whatever the
+        ' table's code page.
+        Dim Before = CultureInfo.CurrentCulture
+        CultureInfo.CurrentCulture = New CultureInfo(Culture)
+        Try
+            Dim Shp = CopyOf("points")
+            WriteDbf(Shp, Language, {"NAME C 8 0", "POP N 9 2", "RATE F 10 0", "FOUNDED D 8 0", "CAPITAL L 1 0"},
+                     " " & "Berlin".PadRight(8) & "1234.50".PadLeft(9) & "1.5E+03".PadLeft(10) & "20240315T",
+                     "*" & "Paris".PadRight(8) & "1.00".PadLeft(9) & "1".PadLeft(10) & "20000101F",
+                     " ")
+            Dim sf As New ShapeFiles
+            sf.OpenShape(Shp)
+            sf.MoveFirst()
+            Assert.Equal(New Object() {"Berlin", 1234.5, 1500.0, #3/15/2024#, True}, Enumerable.Range(1, 5).Select(Function(i) sf.ShapeFields(i).Value))
+            Assert.Equal(ShapeFiles.eFieldType.shpFloat, sf.ShapeFields("RATE").FieldType)
+            Assert.False(sf.ShapeFields.isDeleted)
+            sf.MoveNext()
+            Assert.True(sf.ShapeFields.isDeleted)
+            Assert.False(sf.ShapeFields("CAPITAL").Value)
+            sf.MoveNext()
+            Assert.All(Enumerable.Range(1, 5), Sub(i) Assert.True(IsDBNull(sf.ShapeFields(i).Value)))
+        Finally
+            CultureInfo.CurrentCulture = Before
+        End Try
     End Sub
 
     <Fact>

@@ -3,8 +3,7 @@ Imports System.IO
 ''' <summary>Creating shapefiles, defining their fields and appending shapes.</summary>
 Public Class WriteTests
     ' Three shapes as "X Y part Z M" vertices: two parts; one smaller part that carries the
-    ' extreme measures; one without measures ("-"). The first box does not sum to zero, which
-    ' the box code takes for "no record yet".
+    ' extreme measures; one without measures ("-").
     Private Shared ReadOnly Shapes As String()() = {
         New String() {"1 1 1 1 5", "10 1 1 2 6", "10 10 1 3 7", "1 1 1 4 8", "2 2 2 5 9", "3 2 2 6 10", "2 3 2 7 11"},
         New String() {"-5 20 1 -2 -20", "4 30 1 9 50", "-5 20 1 0 0"},
@@ -81,6 +80,10 @@ Public Class WriteTests
         sf.ShapeFields.Add("FOUNDED", ShapeFiles.eFieldType.shpDate, 8, 0)
         sf.ShapeFields.Add("CAPITAL", ShapeFiles.eFieldType.shpBoolean, 1, 0)
         sf.AppendFieldDefs()
+        ' The null record: 12 bytes in the .shp, one 8-byte entry in the .shx, and the header
+        ' lengths (in 16-bit words) to match.
+        Dim Index = File.ReadAllBytes(Path.ChangeExtension(Shp, "shx"))
+        Assert.Equal({108, 54, 56, 1}, {Index.Length, Index(27), File.ReadAllBytes(Shp)(27), File.ReadAllBytes(Shp)(103)})
         Dim Values As New List(Of Object()) From {
             New Object() {"Berlin", 1234.5, -0.0015, #1/28/1237#, True},
             New Object() {"Paris", 7.0, 2.25, #12/31/2001#, False}}
@@ -103,6 +106,26 @@ Public Class WriteTests
         Next
         sf.MoveTo(3)
         Assert.All(Enumerable.Range(1, 5), Sub(i) Assert.True(IsDBNull(sf.ShapeFields(i).Value)))
+    End Sub
+
+    <Fact>
+    Public Sub AValueSetToNothingCanBeSetAgain()
+        Dim Shp = Path.Combine(NewFolder(), "measure.shp")
+        Dim sf As New ShapeFiles
+        sf.OpenShape(Shp, ShapeFiles.eNew.shpCreate, ShapeFiles.eShapeType.shpPointM)
+        sf.ShapeFields.Add("NAME", ShapeFiles.eFieldType.shpText, 8, 0)
+        sf.AppendFieldDefs()
+        With sf.Vertices.AddVertice(1, 2, 0, 4.0)
+            .Measure = Nothing
+            .Measure = 3.0
+        End With
+        sf.ShapeFields("NAME").Value = Nothing
+        sf.ShapeFields("NAME").Value = "Oslo"
+        sf.CreateShape()
+
+        sf.OpenShape(Shp)
+        sf.MoveFirst()
+        Assert.Equal(New Object() {3.0, "Oslo"}, {sf.Vertices(1).Measure, sf.ShapeFields("NAME").Value})
     End Sub
 
     <Fact>
