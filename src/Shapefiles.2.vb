@@ -269,7 +269,7 @@ Partial Public Class ShapeFiles
                     mvarPartYMin = yOld
                     mvarPartYMax = yOld
                     If mvarReadmode <> eReadMode.FastRead Then
-                        aVertice = mvarVertices.AddVertice(xOld, yOld, CShort(PartIndex), Nothing, Nothing, ArcViewShapeFileDLL.Vertices.crpPartType.shpTriangleStrip, Nothing)
+                        aVertice = mvarVertices.AddVertice(xOld, yOld, CShort(PartIndex), Nothing, Nothing, mvarParts.Item(PartIndex).PartType, Nothing)
                     End If
                     aPart = mvarParts.Item(PartIndex)
 
@@ -283,7 +283,7 @@ Partial Public Class ShapeFiles
                         xCord2 = BitConverter.ToDouble(mvarVerticeData, VerticeContent)
                         yCord2 = BitConverter.ToDouble(mvarVerticeData, VerticeContent + 8)
                         If mvarReadmode <> eReadMode.FastRead Then
-                            aVertice = mvarVertices.AddVertice(xCord2, yCord2, CShort(PartIndex), Nothing, Nothing, ArcViewShapeFileDLL.Vertices.crpPartType.shpTriangleStrip, Nothing)
+                            aVertice = mvarVertices.AddVertice(xCord2, yCord2, CShort(PartIndex), Nothing, Nothing, mvarParts.Item(PartIndex).PartType, Nothing)
                         End If
                         VerticeContent = VerticeContent + 16
 

@@ -1,4 +1,5 @@
 Imports System.Globalization
+Imports System.IO
 
 ''' <summary>Opening shapefiles written by shapelib and reading their records.</summary>
 Public Class ReadTests
@@ -84,6 +85,23 @@ Public Class ReadTests
                 Assert.Equal({Full.Vertices(i).X_Cord, Full.Vertices(i).Y_Cord, Full.Vertices(i).Z_Cord}, {Fast.Vertices(i).X_Cord, Fast.Vertices(i).Y_Cord, Fast.Vertices(i).Z_Cord})
                 Assert.Equal(Full.Vertices(i).Measure, Fast.Vertices(i).Measure)
             Next
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub AMultiPatchKeepsItsPartTypes()
+        Dim Shp = Path.Combine(NewFolder(), "patch.shp")
+        Dim sf As New ShapeFiles
+        sf.OpenShape(Shp, ShapeFiles.eNew.shpCreate, ShapeFiles.eShapeType.shpMultiPatch)
+        For k = 0 To 5
+            sf.Vertices.AddVertice(k, k Mod 2, k \ 3 + 1, Nothing, k, If(k < 3, Vertices.crpPartType.shpTriangleFan, Vertices.crpPartType.shpOuterRing))
+        Next
+        sf.CreateShape()
+        For Each Mode In {ShapeFiles.eReadMode.FullRead, ShapeFiles.eReadMode.FastRead}
+            sf.ReadMode = Mode
+            sf.OpenShape(Shp)
+            sf.MoveFirst()
+            Assert.Equal({CShort(ShapeFiles.ePartType.shpTriangleFan), CShort(ShapeFiles.ePartType.shpOuterRing)}, {sf.Parts(1).PartType, sf.Parts(2).PartType})
         Next
     End Sub
 
