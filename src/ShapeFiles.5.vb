@@ -79,7 +79,7 @@ Partial Public Class ShapeFiles
                 If mvarShapeType = eShapeType.shpPointZ Then
                     dblZ_Cord = BitConverter.ToDouble(mvarVerticeData, 20)
 
-                    mvarPartNo = BitConverter.ToDouble(mvarVerticeData, 28)
+                    mvarPartNo = If(UBound(mvarVerticeData) > 28, BitConverter.ToDouble(mvarVerticeData, 28), -1.1E+38)
                     If mvarPartNo <= -1.0E+38 Then
                         mvarPartNo = System.DBNull.Value
                     End If
@@ -105,7 +105,7 @@ Partial Public Class ShapeFiles
                     intStartByte = 56 + (mvarNoOfPoints * 16) + ((VerticeNumber - 1) * 8)
                     dblZ_Cord = BitConverter.ToDouble(mvarVerticeData, intStartByte)
                     intStartByte = 72 + (mvarNoOfPoints * 24) + ((VerticeNumber - 1) * 8)
-                    dblMeasure = BitConverter.ToDouble(mvarVerticeData, intStartByte)
+                    dblMeasure = If(intStartByte < UBound(mvarVerticeData), BitConverter.ToDouble(mvarVerticeData, intStartByte), -1.1E+38)
                     If dblMeasure <= -1.0E+38 Then
                         mvarPartNo = System.DBNull.Value
                     Else
@@ -138,7 +138,7 @@ Partial Public Class ShapeFiles
                     dblZ_Cord = BitConverter.ToDouble(mvarVerticeData, intStartByte)
 
                     intStartByte = 76 + (mvarNoOfParts * 4) + (mvarNoOfPoints * 24) + ((VerticeNumber - 1) * 8)
-                    dblMeasure = BitConverter.ToDouble(mvarVerticeData, intStartByte)
+                    dblMeasure = If(intStartByte < UBound(mvarVerticeData), BitConverter.ToDouble(mvarVerticeData, intStartByte), -1.1E+38)
                     If dblMeasure <= -1.0E+38 Then
                         mvarPartNo = System.DBNull.Value
                     Else

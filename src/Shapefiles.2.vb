@@ -134,7 +134,8 @@ Partial Public Class ShapeFiles
             Case eShapeType.shpPointZ
 
                 mvarShapeZMin = BitConverter.ToDouble(mvarVerticeData, 20)
-                mvarShapeMMin = BitConverter.ToDouble(mvarVerticeData, 28)
+                ' A PointZ record may end after Z; its measure is then no data.
+                mvarShapeMMin = If(ContentLength * 2 > 28, BitConverter.ToDouble(mvarVerticeData, 28), -1.1E+38)
                 mvarShapeXMax = mvarShapeXMin
                 mvarShapeYMax = mvarShapeYMin
                 mvarShapeMMax = mvarShapeMMin

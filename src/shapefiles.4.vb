@@ -813,7 +813,7 @@ Partial Public Class ShapeFiles
                         Case eShapeType.shpPointZ
 
                             dZMin_Temp = System.BitConverter.ToDouble(StBytes, 16)
-                            dMMin_Temp = System.BitConverter.ToDouble(StBytes, 16 + 8)
+                            If iShpRecLen > 28 Then dMMin_Temp = System.BitConverter.ToDouble(StBytes, 16 + 8)
                             dZMax_Temp = dZMin_Temp
                             dMMax_Temp = dMMin_Temp
 

@@ -67,6 +67,14 @@ Public Class ReadTests
         With sf.Vertices(1)
             Assert.Equal({5.0, 6.0, 7.0, 8.0}, {.X_Cord, .Y_Cord, .Z_Cord, CDbl(.Measure)})
         End With
+
+        ' A Z record may end before its measures.
+        sf = Open("pointzonly")
+        sf.MoveLast()
+        With sf.Vertices(1)
+            Assert.Equal({4.0, 5.0, 6.0}, {.X_Cord, .Y_Cord, .Z_Cord})
+            Assert.True(IsDBNull(.Measure))
+        End With
     End Sub
 
     <Theory>
@@ -74,6 +82,9 @@ Public Class ReadTests
     <InlineData("linesm")>
     <InlineData("pointz")>
     <InlineData("rings")>
+    <InlineData("pointzonly")>
+    <InlineData("multipointzonly")>
+    <InlineData("lineszonly")>
     Public Sub FastReadGivesWhatFullReadGives(Name As String)
         Dim Full = Open(Name)
         Dim Fast = Open(Name, ReadMode:=ShapeFiles.eReadMode.FastRead)

@@ -182,6 +182,14 @@ Public Class WriteTests
         Assert.Equal(New Object() {-3.0, 9.0, "Rome"}, {sf.Vertices(1).X_Cord, sf.Vertices(1).Y_Cord, sf.ShapeFields("NAME").Value})
         Dim Header = File.ReadAllBytes(Shp)
         Assert.Equal({-3.0, 2.0, 3.0, 9.0}, Enumerable.Range(0, 4).Select(Function(i) BitConverter.ToDouble(Header, 36 + 8 * i)))
+
+        ' PointZ records without measures leave the header's M range to the new shape's.
+        Shp = CopyOf("pointzonly")
+        sf.OpenShape(Shp)
+        sf.Vertices.AddVertice(7, 8, 0, 5.0, 9)
+        sf.CreateShape()
+        Header = File.ReadAllBytes(Shp)
+        Assert.Equal({5.0, 5.0}, {BitConverter.ToDouble(Header, 84), BitConverter.ToDouble(Header, 92)})
     End Sub
 
     <Fact>
