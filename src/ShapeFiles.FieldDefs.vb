@@ -20,7 +20,7 @@ Partial Public Class ShapeFiles
     Private dbfRecordlength As Short
 #End Region
 
-#Region "Progress and Status Reporting"
+#Region "Field Definitions"
 
     ''' <summary>
     ''' Create Field definitions in a DBF 
@@ -68,16 +68,14 @@ Partial Public Class ShapeFiles
     End Sub
 
     Public Sub AppendFieldDefs()
-        Dim linecount As Integer, recordNo As Short
+        Dim linecount As Integer, fieldNo As Short
         Dim test() As Byte, DBFStream As FileStream
         Dim shapeStream As FileStream, indexStream As FileStream
         Dim locBytes() As Byte
         Dim shapeData() As Byte
         Dim nextFieldLocation As Short, DBFdata() As Byte
 
-        ReDim locBytes(1)
         linecount = 0
-        test = New Byte(3) {}
 
         If mvarEditMode <> eEditNone.enNew Then
             ' If enOther then we will append fields to the dbf only.
@@ -93,21 +91,21 @@ Partial Public Class ShapeFiles
         ' Create the header structure followed by the data structure
         dbfHeaderLength = CShort((mvarFieldCount + 1) * 32 + 1)
         ' Each record starts with a one-byte deletion flag, so fields of size 10 and 8 give 19.
-        dbfRecordlength = CShort(1)
+        dbfRecordlength = 1
 
-        For recordNo = 1 To mvarFieldCount
-            dbfRecordlength = CShort(dbfRecordlength + mvarShapeFields.Item(recordNo).FieldSize)
+        For fieldNo = 1 To mvarFieldCount
+            dbfRecordlength = CShort(dbfRecordlength + mvarShapeFields.Item(fieldNo).FieldSize)
         Next
         ' The array has one spare byte. Only dbfHeaderLength bytes are written.
         ReDim DBFdata(0 To dbfHeaderLength)
 
-        DBFdata(0) = CByte(3)
+        DBFdata(0) = 3
         ' Version information
         DBFdata(1) = CByte(Year(Now) - 1900)
         ' Modified date
-        DBFdata(2) = CByte(Microsoft.VisualBasic.DateAndTime.Month(Now))
+        DBFdata(2) = CByte(Month(Now))
         ' Modified Date
-        DBFdata(3) = CByte(Microsoft.VisualBasic.DateAndTime.Day(Now))
+        DBFdata(3) = CByte(Day(Now))
         ' Modified date
 
         locBytes = BitConverter.GetBytes(dbfHeaderLength)
@@ -123,38 +121,31 @@ Partial Public Class ShapeFiles
         ' If option base is one, then we have to leave an extra space at 
         ' the start of each record.  
 
-        For recordNo = 1 To mvarFieldCount
+        For fieldNo = 1 To mvarFieldCount
             ' Field n's descriptor starts at byte 32*n. Its name is at +0, type at +11, size at
             ' +16 and decimals at +17, so the first field uses bytes 32, 43, 48 and 49.
             Dim tmpField As ShapeField
-            tmpField = mvarShapeFields.Item(recordNo)
-            ReDim locBytes(9)
+            tmpField = mvarShapeFields.Item(fieldNo)
             ' The name slot is 11 bytes, so longer names would spill into the type byte. Unused
-            ' bytes stay zero from the ReDim.
+            ' bytes stay zero from the ReDim of DBFdata.
             locBytes = StrToByteArray(tmpField.FieldName)
             Buffer.BlockCopy(locBytes, 0, DBFdata, nextFieldLocation + 1, locBytes.Length)
 
             Select Case tmpField.FieldType
                 Case eFieldType.shpText
                     DBFdata(nextFieldLocation + 12) = CByte(Asc("C"))
-                    Exit Select
                 Case eFieldType.shpInteger, eFieldType.shpLong, eFieldType.shpSingle, eFieldType.shpDouble, eFieldType.shpNumeric
                     DBFdata(nextFieldLocation + 12) = CByte(Asc("N"))
-                    Exit Select
                 Case eFieldType.shpFloat
                     DBFdata(nextFieldLocation + 12) = CByte(Asc("F"))
-                    Exit Select
                 Case eFieldType.shpDate
                     DBFdata(nextFieldLocation + 12) = CByte(Asc("D"))
-                    Exit Select
                 Case eFieldType.shpBoolean
                     DBFdata(nextFieldLocation + 12) = CByte(Asc("L"))
-                    Exit Select
                 Case eFieldType.shpMemo
                     ' Memo Field
                     DBFdata(nextFieldLocation + 12) = CByte(Asc("M"))
                     mvarMemoFound = True
-                    Exit Select
             End Select
 
             ' CByte throws an OverflowException for sizes or decimal counts over 255.
@@ -164,15 +155,15 @@ Partial Public Class ShapeFiles
 
             tmpField.Status = Nothing
             tmpField = Nothing
-        Next recordNo
+        Next fieldNo
 
         ' The 0x0D byte ends the field descriptors.
-        DBFdata(CInt(dbfHeaderLength) - 1) = 13
+        DBFdata(dbfHeaderLength - 1) = 13
 
         ' FileMode.Create truncates any existing table.
         DBFStream = File.Open(mvarShapeDBF, FileMode.Create, FileAccess.ReadWrite)
 
-        DBFStream.Write(DBFdata, 0, CInt(dbfHeaderLength))
+        DBFStream.Write(DBFdata, 0, dbfHeaderLength)
         DBFStream.Close()
 
         ' Both files must already exist; FileMode.Open does not create them.
@@ -183,7 +174,7 @@ Partial Public Class ShapeFiles
             ' Means we already have records in the file.
             ' Get the length of the file : If 100 then we are empty
             ' else we need to write records too.
-            linecount = 46  ' byte length of 1 point record
+            linecount = 46  ' 46 + 4 = 50 words: the offset of record 1, at byte 100
 
             indexStream.Seek(100, SeekOrigin.Begin)
             ' The Index file begins with a 100 byte header : Same format as shape file : 
