@@ -47,7 +47,6 @@ Partial Public Class ShapeFiles
         Dim bytes(3) As Byte
         Dim M As Double
         Dim aPart As Part
-        Dim aVertice As Vertice
         Dim PartIndex As Integer
         Dim PartCounter As Short
 
@@ -68,8 +67,6 @@ Partial Public Class ShapeFiles
         mvarShapeZMax = 0
         mvarShapeMMin = System.DBNull.Value
         mvarShapeMMax = System.DBNull.Value
-
-        On Error GoTo 0
 
         If Record > 1 Then
             PartIndex = 100 + ((Record - 1) * 8)
@@ -100,7 +97,7 @@ Partial Public Class ShapeFiles
 
         If mvarRecordShapeType = eShapeType.shpNull Then Exit Sub
 
-        If mvarReadmode = eReadMode.FastRead Then mvarVertices.ReadMode = 1
+        If mvarReadmode = eReadMode.FastRead Then mvarVertices.ReadMode = eReadMode.FastRead
 
         mvarShapeXMin = BitConverter.ToDouble(mvarVerticeData, 4)
         mvarShapeYMin = BitConverter.ToDouble(mvarVerticeData, 12)
@@ -113,7 +110,7 @@ Partial Public Class ShapeFiles
                 mvarShapeYMax = mvarShapeYMin
 
                 If mvarReadmode <> eReadMode.FastRead Then
-                    aVertice = mvarVertices.AddVertice(mvarShapeXMax, mvarShapeYMax, 0, Nothing, Nothing, ArcViewShapeFileDLL.Vertices.crpPartType.shpTriangleStrip, Nothing)
+                    mvarVertices.AddVertice(mvarShapeXMax, mvarShapeYMax, 0, Nothing, Nothing, ArcViewShapeFileDLL.Vertices.crpPartType.shpTriangleStrip, Nothing)
                 End If
 
                 mvarNoOfPoints = 1
@@ -126,7 +123,7 @@ Partial Public Class ShapeFiles
                 mvarShapeMMax = mvarShapeMMin
 
                 If mvarReadmode <> eReadMode.FastRead Then
-                    aVertice = mvarVertices.AddVertice(mvarShapeXMax, mvarShapeYMax, 0, If(mvarShapeMMin > -1.0E+38, mvarShapeMMin, Nothing), Nothing, ArcViewShapeFileDLL.Vertices.crpPartType.shpTriangleStrip, Nothing)
+                    mvarVertices.AddVertice(mvarShapeXMax, mvarShapeYMax, 0, If(mvarShapeMMin > -1.0E+38, mvarShapeMMin, Nothing), Nothing, ArcViewShapeFileDLL.Vertices.crpPartType.shpTriangleStrip, Nothing)
                 End If
 
                 mvarNoOfPoints = 1
@@ -142,7 +139,7 @@ Partial Public Class ShapeFiles
                 mvarShapeZMax = mvarShapeZMin
 
                 If mvarReadmode <> eReadMode.FastRead Then
-                    aVertice = mvarVertices.AddVertice(mvarShapeXMin, mvarShapeYMin, 0, If(mvarShapeMMin > -1.0E+38, mvarShapeMMin, Nothing), mvarShapeZMin, ArcViewShapeFileDLL.Vertices.crpPartType.shpTriangleStrip, Nothing)
+                    mvarVertices.AddVertice(mvarShapeXMin, mvarShapeYMin, 0, If(mvarShapeMMin > -1.0E+38, mvarShapeMMin, Nothing), mvarShapeZMin, ArcViewShapeFileDLL.Vertices.crpPartType.shpTriangleStrip, Nothing)
                 End If
 
                 mvarNoOfPoints = 1
@@ -164,7 +161,7 @@ Partial Public Class ShapeFiles
                     xCord2 = BitConverter.ToDouble(mvarVerticeData, VerticeContent)
                     yCord2 = BitConverter.ToDouble(mvarVerticeData, VerticeContent + 8)
                     If mvarReadmode <> eReadMode.FastRead Then
-                        aVertice = mvarVertices.AddVertice(xCord2, yCord2, FilePosition, Nothing, Nothing, ArcViewShapeFileDLL.Vertices.crpPartType.shpTriangleStrip, Nothing)
+                        mvarVertices.AddVertice(xCord2, yCord2, FilePosition, Nothing, Nothing, ArcViewShapeFileDLL.Vertices.crpPartType.shpTriangleStrip, Nothing)
                     End If
                     VerticeContent = VerticeContent + 16
                 Next
@@ -270,12 +267,12 @@ Partial Public Class ShapeFiles
                     mvarPartYMin = yOld
                     mvarPartYMax = yOld
                     If mvarReadmode <> eReadMode.FastRead Then
-                        aVertice = mvarVertices.AddVertice(xOld, yOld, CShort(PartIndex), Nothing, Nothing, mvarParts.Item(PartIndex).PartType, Nothing)
+                        mvarVertices.AddVertice(xOld, yOld, CShort(PartIndex), Nothing, Nothing, mvarParts.Item(PartIndex).PartType, Nothing)
                     End If
                     aPart = mvarParts.Item(PartIndex)
 
                     If mvarShapeType = eShapeType.shpMultiPatch Then
-                        mvarVertices.Item(aPart.Begins).PartType = CShort(aPart.PartType)
+                        mvarVertices.Item(aPart.Begins).PartType = aPart.PartType
                     End If
 
                     Area2(PartIndex) = 0
@@ -284,7 +281,7 @@ Partial Public Class ShapeFiles
                         xCord2 = BitConverter.ToDouble(mvarVerticeData, VerticeContent)
                         yCord2 = BitConverter.ToDouble(mvarVerticeData, VerticeContent + 8)
                         If mvarReadmode <> eReadMode.FastRead Then
-                            aVertice = mvarVertices.AddVertice(xCord2, yCord2, CShort(PartIndex), Nothing, Nothing, mvarParts.Item(PartIndex).PartType, Nothing)
+                            mvarVertices.AddVertice(xCord2, yCord2, CShort(PartIndex), Nothing, Nothing, mvarParts.Item(PartIndex).PartType, Nothing)
                         End If
                         VerticeContent = VerticeContent + 16
 
@@ -313,15 +310,15 @@ Partial Public Class ShapeFiles
 
                         If mvarShapeType = eShapeType.shpMultiPatch Then
                             If mvarReadmode <> eReadMode.FastRead Then
-                                mvarVertices.Item(Index).PartType = CShort(aPart.PartType)
+                                mvarVertices.Item(Index).PartType = aPart.PartType
                             End If
                         End If
 
                     Next Index
-                    aPart.MBRXMax = CDbl(mvarPartXMax)
-                    aPart.MBRXMin = CDbl(mvarPartXMin)
-                    aPart.MBRYMax = CDbl(mvarPartYMax)
-                    aPart.MBRYMin = CDbl(mvarPartYMin)
+                    aPart.MBRXMax = mvarPartXMax
+                    aPart.MBRXMin = mvarPartXMin
+                    aPart.MBRYMax = mvarPartYMax
+                    aPart.MBRYMin = mvarPartYMin
                     aPart.Area = Area2(PartIndex) * 0.5 * -1
                     If IsDBNull(mvarShapeArea) Then
                         mvarShapeArea = Area2(PartIndex) * 0.5 * -1
@@ -458,7 +455,7 @@ Partial Public Class ShapeFiles
                 If mvarShapeMMax > -1.0E+38 Then
                     .mMax = mvarShapeMMax
                 Else
-                    .mMax = (System.DBNull.Value)
+                    .mMax = System.DBNull.Value
                 End If
 
             End If
@@ -470,7 +467,7 @@ Partial Public Class ShapeFiles
             aPart = mvarParts.Item(1)
 
             With aPart
-                .Ends = CInt(mvarNoOfPoints)
+                .Ends = mvarNoOfPoints
                 .MBRXMin = mvarVertices.xMin
                 .MBRXMax = mvarVertices.xMax
                 .MBRYMin = mvarVertices.yMin
@@ -644,17 +641,17 @@ CloseFiles:
 
                     Select Case .FieldType
 
-                        Case 10
+                        Case eFieldType.shpText
 
                             .Value = VB.RTrim(TempContent)
 
                         ' Val reads only '.', so the locale's separator goes back to '.' for it.
-                        Case 19
+                        Case eFieldType.shpNumeric
 
                             If mvarsysDelimiter <> "." Then TempContent = VB.Replace(TempContent, mvardbfDelimiter, mvarsysDelimiter)
                             .Value = Val(VB.Replace(TempContent, mvarsysDelimiter, "."))
 
-                        Case 20
+                        Case eFieldType.shpFloat
 
                             If mvarsysDelimiter <> "." Then TempContent = VB.Replace(TempContent, mvardbfDelimiter, mvarsysDelimiter)
                             If InStr(UCase$(TempContent), "E") > 0 Then
@@ -666,7 +663,7 @@ CloseFiles:
                                 .Value = Val(VB.Replace(TempContent, mvarsysDelimiter, "."))
                             End If
 
-                        Case 1
+                        Case eFieldType.shpBoolean
 
                             If VB.InStr("YyTt", TempContent) > 0 Then
                                 .Value = True
@@ -674,7 +671,7 @@ CloseFiles:
                                 .Value = False
                             End If
 
-                        Case 8 'Dates are almost universally stored in the DBF file as yyyymmdd
+                        Case eFieldType.shpDate 'Dates are almost universally stored in the DBF file as yyyymmdd
 
                             If Val(TempContent) > 0 Then
                                 If Not mvarYYYYMMDD Then
@@ -707,7 +704,7 @@ CloseFiles:
                                 .Value = CDate(TempContent)
                             End If
 
-                        Case 12
+                        Case eFieldType.shpMemo
 
                             .Value = Val(TempContent)
 
