@@ -46,9 +46,9 @@ Partial Public Class ShapeFiles
         Dim intStartByte As Integer
         Dim intLoop As Short
         Dim dblMeasure As Double
-        Dim mvarPartNo As Object
-        Dim mvarPartType As ePartType
-        Dim intCounter As Short
+        Dim objMeasure As Object
+        Dim intPartType As ePartType
+        Dim intPartNo As Short
         Dim dblX_Cord As Double
         Dim dblY_Cord As Double
         Dim dblZ_Cord As Double
@@ -58,15 +58,12 @@ Partial Public Class ShapeFiles
         dblY_Cord = 0
         dblZ_Cord = 0
 
-        mvarPartNo = System.DBNull.Value
+        objMeasure = System.DBNull.Value
         dblMeasure = 0
-        intCounter = 0
 
-        mvarPartType = ePartType.shpTriangleStrip
+        intPartType = ePartType.shpTriangleStrip
 
-        intLoop = 0
-
-        intCounter = 1
+        intPartNo = 1
 
         Select Case mvarRecordShapeType
             Case eShapeType.shpPoint, eShapeType.shpPointM, eShapeType.shpPointZ
@@ -79,18 +76,18 @@ Partial Public Class ShapeFiles
                 If mvarShapeType = eShapeType.shpPointZ Then
                     dblZ_Cord = BitConverter.ToDouble(mvarVerticeData, 20)
 
-                    mvarPartNo = If(UBound(mvarVerticeData) > 28, BitConverter.ToDouble(mvarVerticeData, 28), -1.1E+38)
-                    If mvarPartNo <= -1.0E+38 Then
-                        mvarPartNo = System.DBNull.Value
+                    objMeasure = If(UBound(mvarVerticeData) > 28, BitConverter.ToDouble(mvarVerticeData, 28), -1.1E+38)
+                    If objMeasure <= -1.0E+38 Then
+                        objMeasure = System.DBNull.Value
                     End If
                 End If
 
                 If mvarShapeType = eShapeType.shpPointM Then
                     dblMeasure = BitConverter.ToDouble(mvarVerticeData, 20)
                     If dblMeasure <= -1.0E+38 Then
-                        mvarPartNo = System.DBNull.Value
+                        objMeasure = System.DBNull.Value
                     Else
-                        mvarPartNo = dblMeasure
+                        objMeasure = dblMeasure
                     End If
                 End If
 
@@ -107,9 +104,9 @@ Partial Public Class ShapeFiles
                     intStartByte = 72 + (mvarNoOfPoints * 24) + ((VerticeNumber - 1) * 8)
                     dblMeasure = If(intStartByte < UBound(mvarVerticeData), BitConverter.ToDouble(mvarVerticeData, intStartByte), -1.1E+38)
                     If dblMeasure <= -1.0E+38 Then
-                        mvarPartNo = System.DBNull.Value
+                        objMeasure = System.DBNull.Value
                     Else
-                        mvarPartNo = dblMeasure
+                        objMeasure = dblMeasure
                     End If
                 End If
 
@@ -118,9 +115,9 @@ Partial Public Class ShapeFiles
                     If intStartByte < UBound(mvarVerticeData) Then
                         dblMeasure = BitConverter.ToDouble(mvarVerticeData, intStartByte)
                         If dblMeasure <= -1.0E+38 Then
-                            mvarPartNo = System.DBNull.Value
+                            objMeasure = System.DBNull.Value
                         Else
-                            mvarPartNo = dblMeasure
+                            objMeasure = dblMeasure
                         End If
                     End If
                 End If
@@ -140,9 +137,9 @@ Partial Public Class ShapeFiles
                     intStartByte = 76 + (mvarNoOfParts * 4) + (mvarNoOfPoints * 24) + ((VerticeNumber - 1) * 8)
                     dblMeasure = If(intStartByte < UBound(mvarVerticeData), BitConverter.ToDouble(mvarVerticeData, intStartByte), -1.1E+38)
                     If dblMeasure <= -1.0E+38 Then
-                        mvarPartNo = System.DBNull.Value
+                        objMeasure = System.DBNull.Value
                     Else
-                        mvarPartNo = dblMeasure
+                        objMeasure = dblMeasure
                     End If
 
                 End If
@@ -153,9 +150,9 @@ Partial Public Class ShapeFiles
                     If intStartByte < UBound(mvarVerticeData) Then
                         dblMeasure = BitConverter.ToDouble(mvarVerticeData, intStartByte)
                         If dblMeasure <= -1.0E+38 Then
-                            mvarPartNo = System.DBNull.Value
+                            objMeasure = System.DBNull.Value
                         Else
-                            mvarPartNo = dblMeasure
+                            objMeasure = dblMeasure
                         End If
                     End If
                 End If
@@ -163,7 +160,7 @@ Partial Public Class ShapeFiles
                 For intLoop = 1 To mvarParts.Count
                     With mvarParts.Item(intLoop)
                         If VerticeNumber >= .Begins AndAlso VerticeNumber <= .Ends Then
-                            intCounter = intLoop
+                            intPartNo = intLoop
                             Exit For
                         End If
                     End With
@@ -183,9 +180,9 @@ Partial Public Class ShapeFiles
                 If intStartByte < UBound(mvarVerticeData) Then
                     dblMeasure = BitConverter.ToDouble(mvarVerticeData, intStartByte)
                     If dblMeasure <= -1.0E+38 Then
-                        mvarPartNo = System.DBNull.Value
+                        objMeasure = System.DBNull.Value
                     Else
-                        mvarPartNo = dblMeasure
+                        objMeasure = dblMeasure
                     End If
                 End If
 
@@ -193,8 +190,8 @@ Partial Public Class ShapeFiles
                 For intLoop = 1 To mvarParts.Count
                     With mvarParts.Item(intLoop)
                         If VerticeNumber >= .Begins AndAlso VerticeNumber <= .Ends Then
-                            intCounter = intLoop
-                            mvarPartType = .PartType
+                            intPartNo = intLoop
+                            intPartType = .PartType
                             Exit For
                         End If
                     End With
@@ -205,10 +202,10 @@ Partial Public Class ShapeFiles
         With OutVertice
             .X_Cord = dblX_Cord
             .Y_Cord = dblY_Cord
-            .PartNo = intCounter
-            .Measure = mvarPartNo
+            .PartNo = intPartNo
+            .Measure = objMeasure
             .Z_Cord = dblZ_Cord
-            .PartType = mvarPartType
+            .PartType = intPartType
         End With
 
         mdlShapeFiles.mvarVerticeChange = False

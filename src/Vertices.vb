@@ -62,11 +62,11 @@ Public Class Vertices
     End Function
 
     ''' <summary>
-    ''' In ReadMode 1 (fast read) the vertex is decoded on request through VerticeRead.
+    ''' In fast read the vertex is decoded on request through VerticeRead.
     ''' </summary>
     Default Public ReadOnly Property Item(ByVal Index As Integer) As Vertice
         Get
-            If ReadMode = 1 Then
+            If ReadMode = ShapeFiles.eReadMode.FastRead Then
                 Item = New Vertice
                 RaiseEvent VerticeRead(Index, Item)
             Else
@@ -77,7 +77,7 @@ Public Class Vertices
 
     Public ReadOnly Property Count() As Integer
         Get
-            If ReadMode = 1 Then
+            If ReadMode = ShapeFiles.eReadMode.FastRead Then
                 Count = NoOfPoints
             Else
                 Count = mCol.Count
