@@ -177,14 +177,9 @@ Partial Public Class ShapeFiles
         ReDim bQueryFind(0)
         ReDim iSearchOp(0)
         ReDim iSearchPar(0)
-        iTotQs = Nothing
-        iParanthes = Nothing
 
         bTotFind = False
         bGrupFind = False
-
-        iParanthePrev = Nothing
-        iOperator = Nothing
 
         ' Deleted records come back from ReadShapeDBFRecord as an empty string, so they never
         ' match.
@@ -503,19 +498,16 @@ Partial Public Class ShapeFiles
     Private Function ByteArrayToString(ByRef ByteArray() As Byte) As String
 
         ' Convert byte array to string
-        Dim temp As String
-        Dim tempStr As String
+        Dim iPos As Integer
 
         Dim enc As System.Text.Encoding = System.Text.Encoding.GetEncoding(GetCodePageName(mvarLanguage))
         Dim str As String = enc.GetString(ByteArray)
 
-        temp = InStr(str, vbNullChar)
+        iPos = InStr(str, vbNullChar)
 
-        If temp > 0 Then str = Left(str, temp - 1)
+        If iPos > 0 Then str = Left(str, iPos - 1)
 
-        tempStr = str
-
-        ByteArrayToString = tempStr
+        ByteArrayToString = str
 
     End Function
 
@@ -694,9 +686,7 @@ Partial Public Class ShapeFiles
         Dim bExtents As Boolean
 
         iNumRecords = 0
-        iShpRecLen = 0
         RecordOffset = 0
-        iShpRecOffset = 0
 
         ReDim BytesW1(3)
         ReDim bytesA(7)
